@@ -83,7 +83,7 @@ L1:
         End If
     End Sub
 
-    Public Function openResultset(ByRef vpobj_db As z0oleDbConnection, ByRef rpobj_rs As z0oleDbRecordSet, vpstr_sql As String) As Boolean
+    Public Function openResultset(ByRef vpobj_db As z0oleDbConnection, ByRef rpobj_rs As z0oleDbRecordSet, vpstr_sql As String, Optional vpobj_params As NpgsqlParameter() = Nothing) As Boolean
         Const LCS_METHOD As String = LCS_MODULE & ":openResultset"
         Dim blnRtn = False
 
@@ -97,6 +97,8 @@ L1:
         cmd.Transaction = vpobj_db.clsTran
         cmd.CommandText = vpstr_sql
         cmd.CommandType = CommandType.Text
+        ' The parameters, if any, are bound in the order given.
+        If vpobj_params IsNot Nothing Then cmd.Parameters.AddRange(vpobj_params)
         ' A negative value keeps the driver's default command timeout, and 0 or more is passed
         ' on unchanged.
         If 0 <= LVL_timeout Then cmd.CommandTimeout = LVL_timeout
@@ -380,8 +382,6 @@ Public Class z0property
     Private Const LC_INI_SECTION As String = "config"
     Private Const LC_INI_KEY_PATH As String = "path"
     Private Const LC_INI_KEY_FILE As String = "filename"
-
-    Private Declare Auto Function GetPrivateProfileString Lib "kernel32.dll" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As UInt32, ByVal lpFileName As String) As UInt32
 
     Private Const BUFF_LEN As Integer = 512
     Private lvstr_errormessage As String

@@ -130,8 +130,8 @@ Public Class z0string
         ' stay unescaped. For example, a"b becomes ="a"&CHAR(34)&"b".
         wk = replace_Renamed(wk, """", """&CHAR(34)&""")  'ダブルクォーテーション
         wk = replace_Renamed(wk, "J", """&CHAR(74)&""") '   Ｊいそんけいごマークに対応
-        wk = replace_Renamed(wk, Chr(33127), """&""" & Chr(33127) & """&""") 'Ｊいそんけいごマークに対応
-        wk = replace_Renamed(wk, Chr(33128), Chr(33128) & Chr(33128)) '   Ｊきごういそんけいごマークに対応
+        wk = replace_Renamed(wk, ChrW(&H201C), """&""" & ChrW(&H201C) & """&""") 'Ｊいそんけいごマークに対応
+        wk = replace_Renamed(wk, ChrW(&H201D), ChrW(&H201D) & ChrW(&H201D)) '   Ｊきごういそんけいごマークに対応
         ' Commas become CHAR(44) so the CSV separator cannot split the cell. Only CRLF becomes
         ' CHAR(10); a lone CR or LF is left unchanged.
         wk = replace_Renamed(wk, ",", """&CHAR(44)&""")     'カンマ

@@ -1514,7 +1514,7 @@ Friend Class z0repTool
             End If
         End If
         ' The result of closing is ignored, so pageclose always reports success.
-        fc = lvcls_rep.closeDat(lvcls_repinf)
+        lvcls_rep.closeDat(lvcls_repinf)
         leditPageclose = True
 
     End Function

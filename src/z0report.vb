@@ -2661,14 +2661,6 @@ ErrorHandler:
     End Function
 
     ''' <summary>
-    ''' With the default ANSI marshalling this binds the A entry point, so the path has to be
-    ''' representable in the system code page.
-    ''' </summary>
-    <System.Runtime.InteropServices.DllImport("shell32.dll", EntryPoint:="FindExecutable")>
-    Private Shared Function FindExecutable(ByVal lpFile As String, ByVal lpDirectory As String, ByVal lpResult As System.Text.StringBuilder) As Integer
-    End Function
-
-    ''' <summary>
     ''' Returns the text most recently recorded by ErrAction, or Nothing if no error has occurred. A
     ''' later success never clears it. Outer routines only see False from inner ones and record
     ''' nothing themselves, so the text names the innermost routine that failed.

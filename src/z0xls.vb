@@ -100,7 +100,12 @@ ErrHand:
             End Try
 
             Dim prcsStartInf As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
-            prcsStartInf.FileName = e
+            ' The file goes to the program that opens it, found as lcmdShowPdf finds it: Mono does
+            ' not start a document itself.
+            Dim sbExe As New StringBuilder(1024)
+            FindExecutable(e, Nothing, sbExe)
+            prcsStartInf.FileName = sbExe.ToString()
+            prcsStartInf.Arguments = """" & e & """"
 
             ' Only the exact values "max" and "min" change the window style; anything else leaves
             ' the default.
@@ -406,16 +411,16 @@ ErrHand:
 
 
     ''' <summary>
-    ''' Reads the CSV with code page 932, quoted fields and trimmed whitespace. Each record goes to
-    ''' one row, starting at the given row and column. For example, a start of 5,2 puts the first
-    ''' record in B5, C5 and so on.
+    ''' Reads the CSV in the system's default encoding, the one PrintLine wrote it in, with quoted
+    ''' fields and trimmed whitespace. Each record goes to one row, starting at the given row and
+    ''' column. For example, a start of 5,2 puts the first record in B5, C5 and so on.
     ''' </summary>
     Public Function sImport(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngStartRow As Integer, ByVal vPlngStartCol As Integer, ByVal vPstrFileName As String) As Boolean
         Dim csv As IXLWorksheet
 
         csv = rPobjFile.Worksheet(vPstrPage)
 
-        Dim parser As New TextFieldParser(vPstrFileName, System.Text.Encoding.GetEncoding(932))
+        Dim parser As New TextFieldParser(vPstrFileName, System.Text.Encoding.Default)
         parser.TextFieldType = FieldType.Delimited
 
         parser.Delimiters = New String() {","}
@@ -433,10 +438,13 @@ ErrHand:
                         l = l + 1
                         Dim i As Decimal = 0
                         ' Decimal.TryParse uses the current culture and allows group separators,
-                        ' so a quoted "1,234" lands as the number 1234. Other non-empty fields get
-                        ' a leading apostrophe.
+                        ' so a quoted "1,234" lands as the number 1234. A field starting with "=",
+                        ' as getCsvString writes text, is a formula as in sSetValue. Other non-empty
+                        ' fields get a leading apostrophe.
                         If Decimal.TryParse(cell, i) Then
                             csv.Cell(r, l).Value = i
+                        ElseIf Left(cell, 1) = "=" Then
+                            csv.Cell(r, l).FormulaR1C1 = cell
                         Else
                             If Not String.IsNullOrEmpty(cell) Then
                                 csv.Cell(r, l).Value = "'" & cell
