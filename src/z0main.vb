@@ -6,6 +6,10 @@
 Class z0main
     Private lvstr_pid As String
 
+    Public Sub New(ByVal vpstr_pid As String)
+        lvstr_pid = vpstr_pid
+    End Sub
+
     Public Function getPid() As String
         Return lvstr_pid
     End Function
@@ -26,13 +30,12 @@ Class z0main
     End Sub
 
     Shared Function Main(ByVal args() As String) As Integer
-        Dim clsMain As New z0main
+        Dim clsMain As New z0main(args(0))
         Dim clsUtils As New z0repUtils
         Dim clsTool As New z0repTool
         Dim strParams As String = String.Empty
         Dim i As Integer
 
-        clsMain.lvstr_pid = args(0)
         For i = 1 To UBound(args)
             strParams = clsUtils.addParam(strParams, args(i))
         Next

@@ -473,6 +473,17 @@ ErrHand:
                                 ByVal vPlngSrcStartRow As Integer, ByVal vPlngSrcStartCol As Integer, ByVal vPlngSrcEndRow As Integer, ByVal vPlngSrcEndCol As Integer) As Boolean
         On Error GoTo ErrHand
 
+        Dim wsSrc As IXLWorksheet = rPobjFileSrc.Worksheet(vPstrPageSrc)
+        Dim wsDst As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageDst)
+
+        ' Each destination cell takes the style of the cell at the same offset in the source
+        ' rectangle.
+        For r As Integer = 0 To vPlngDstEndRow - vPlngDstStartRow
+            For c As Integer = 0 To vPlngDstEndCol - vPlngDstStartCol
+                wsDst.Cell(vPlngDstStartRow + r, vPlngDstStartCol + c).Style = wsSrc.Cell(vPlngSrcStartRow + r, vPlngSrcStartCol + c).Style
+            Next
+        Next
+
         sCopyFormat = True     'normal return
 ErrExit:
         Exit Function
@@ -486,7 +497,8 @@ ErrHand:
     ''' <summary>
     ''' Copies the row style, the height and the per-cell styles of columns 1 to the last used
     ''' source column. The source row advances with the destination row: destination 10..12 taken
-    ''' from source 3 reads rows 3, 4 and 5.
+    ''' from source 3 reads rows 3, 4 and 5. Past the last source row it starts again at the first,
+    ''' so a detail block is repeated.
     ''' </summary>
     Public Function sCopyFormatRow(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFileDst As XLWorkbook, ByVal vPstrPageDst As String, ByVal vPlngDstStartRow As Integer, ByVal vPlngDstEndRow As Integer, _
                                    ByRef rPobjFileSrc As XLWorkbook, ByVal vPstrPageSrc As String, ByVal vPlngSrcStartRow As Integer, ByVal vPlngSrcEndRow As Integer) As Boolean
@@ -553,6 +565,7 @@ ErrHand:
                 wsDst.Range(rowIdxDst, srcMerge.RangeAddress.FirstAddress.ColumnNumber, rowIdxDst, srcMerge.RangeAddress.LastAddress.ColumnNumber).Merge(False)
             Next
             rowIdxSrc = rowIdxSrc + 1
+            If rowIdxSrc > vPlngSrcEndRow Then rowIdxSrc = vPlngSrcStartRow
         Next
 
         sCopyFormatRow = True     'normal return
@@ -567,6 +580,27 @@ ErrHand:
     Public Function sCopyFormatCol(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFileDst As XLWorkbook, ByVal vPstrPageDst As String, ByVal vPlngDstStartCol As Integer, ByVal vPlngDstEndCol As Integer, _
                                    ByRef rPobjFileSrc As XLWorkbook, ByVal vPstrPageSrc As String, ByVal vPlngSrcStartCol As Integer, ByVal vPlngSrcEndCol As Integer) As Boolean
         On Error GoTo ErrHand
+
+        Dim wsSrc As IXLWorksheet = rPobjFileSrc.Worksheet(vPstrPageSrc)
+        Dim wsDst As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageDst)
+        Dim lngUseRow As Integer = 0
+
+        ' As sCopyFormatRow does for rows: the column style and width, then the styles of its
+        ' cells down to the last used source row. The source column advances with the destination
+        ' and starts again at the first after the last.
+        Dim srcRange As IXLRange = wsSrc.RangeUsed()
+        If (srcRange IsNot Nothing) Then lngUseRow = srcRange.RangeAddress.LastAddress.RowNumber
+
+        Dim colIdxSrc As Integer = vPlngSrcStartCol
+        For colIdxDst As Integer = vPlngDstStartCol To vPlngDstEndCol
+            wsDst.Column(colIdxDst).Style = wsSrc.Column(colIdxSrc).Style
+            wsDst.Column(colIdxDst).Width = wsSrc.Column(colIdxSrc).Width
+            For r As Integer = 1 To lngUseRow
+                wsDst.Cell(r, colIdxDst).Style = wsSrc.Cell(r, colIdxSrc).Style
+            Next
+            colIdxSrc = colIdxSrc + 1
+            If colIdxSrc > vPlngSrcEndCol Then colIdxSrc = vPlngSrcStartCol
+        Next
 
         sCopyFormatCol = True     'normal return
 ErrExit:
@@ -641,7 +675,7 @@ ErrHand:
 
         If vPstrValue <> "" Then
             a = vPstrValue.Split(","c)
-
+            rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol).Style.Fill.BackgroundColor = XLColor.FromArgb(CInt(a(0)), CInt(a(1)), CInt(a(2)))
         End If
 
         sSetBgcolor = True     'normal return
@@ -728,6 +762,8 @@ ErrHand:
     Public Function sSetHeader(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPos As Integer, ByVal vPstrValue As String) As Boolean
         On Error GoTo ErrHand
 
+        Call lsetHeaderFooter(rPobjFile.Worksheet(vPstrPage).PageSetup.Header, vPlngPos, vPstrValue)
+
         sSetHeader = True     'normal return
 ErrExit:
         Exit Function
@@ -740,6 +776,8 @@ ErrHand:
     Public Function sSetFooter(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPos As Integer, ByVal vPstrValue As String) As Boolean
         On Error GoTo ErrHand
 
+        Call lsetHeaderFooter(rPobjFile.Worksheet(vPstrPage).PageSetup.Footer, vPlngPos, vPstrValue)
+
         sSetFooter = True     'normal return
 ErrExit:
         Exit Function
@@ -750,8 +788,34 @@ ErrHand:
 
     End Function
 
+    ''' <summary>
+    ''' Position 1, 2 and 3 is the left, centre and right part, which gets the text in place of
+    ''' what it held. Any other position changes nothing.
+    ''' </summary>
+    Private Sub lsetHeaderFooter(ByVal rPobjHF As IXLHeaderFooter, ByVal vPlngPos As Integer, ByVal vPstrValue As String)
+        Dim item As IXLHFItem = Nothing
+
+        Select Case vPlngPos
+            Case 1
+                item = rPobjHF.Left
+            Case 2
+                item = rPobjHF.Center
+            Case 3
+                item = rPobjHF.Right
+        End Select
+        If item IsNot Nothing Then
+            item.Clear(XLHFOccurrence.AllPages)
+            item.AddText(vPstrValue, XLHFOccurrence.AllPages)
+        End If
+    End Sub
+
     Public Function sVPageBreak(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPosCol As Integer) As Boolean
         On Error GoTo ErrHand
+        ' The break is added after the previous column, so vPlngPosCol starts a new page. Column 1
+        ' or lower adds nothing.
+        If vPlngPosCol > 1 Then
+            rPobjFile.Worksheet(vPstrPage).PageSetup().ColumnBreaks.Add(vPlngPosCol - 1)
+        End If
         sVPageBreak = True     'normal return
 ErrExit:
         Exit Function
@@ -779,6 +843,7 @@ ErrHand:
 
     Public Function sSetFirstPageNumber(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPageNo As Integer) As Boolean
         On Error GoTo ErrHand
+        rPobjFile.Worksheet(vPstrPage).PageSetup.FirstPageNumber = vPlngPageNo
         sSetFirstPageNumber = True     'normal return
 ErrExit:
         Exit Function
@@ -799,6 +864,8 @@ ErrHand:
 
     Public Function sSetCellsFit(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFileSrc As Object, ByRef vPstrPage As String) As Boolean
         On Error GoTo ErrHand
+
+        CType(rPobjFileSrc, XLWorkbook).Worksheet(vPstrPage).ColumnsUsed().AdjustToContents()
 
         sSetCellsFit = True     'normal return
 ErrExit:
@@ -828,6 +895,8 @@ ErrHand:
 
     Public Function sMergeCells(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFileDst As Object, ByVal vPstrPageDst As String, ByVal vPlngStartRow As Integer, ByVal vPlngStartCol As Integer, ByVal vPlngMergeRowSize As Integer, ByVal vPlngMergeColSize As Integer) As Boolean
         On Error GoTo ErrHand
+
+        CType(rPobjFileDst, XLWorkbook).Worksheet(vPstrPageDst).Range(vPlngStartRow, vPlngStartCol, vPlngStartRow + vPlngMergeRowSize - 1, vPlngStartCol + vPlngMergeColSize - 1).Merge()
 
         sMergeCells = True     'normal return
 ErrExit:
@@ -860,6 +929,8 @@ ErrHand:
 
     Public Function sAddOleObject(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPosRow As Integer, ByVal vPlngPosCol As Integer, ByVal dbl_add_x As Double, ByVal dbl_add_y As Double, ByVal dbl_size_x As Double, ByVal dbl_size_y As Double, ByVal str_imageFilename As String) As Boolean
         Try
+            ' Placed at the cell as a picture is.
+            Call sAddImage(rPclsApp, rPobjFile, vPstrPage, vPlngPosRow, vPlngPosCol, dbl_add_x, dbl_add_y, dbl_size_x, dbl_size_y, str_imageFilename)
         Catch ex As Exception
         End Try
         Return True
@@ -868,11 +939,11 @@ ErrHand:
 
         Try
             Dim wsPage As IXLWorksheet = rPobjFile.Worksheet(vPstrPage)
-            Dim hoge As Drawings.IXLPicture = wsPage.AddPicture("c:/temp/image1.png")
-            hoge.Placement = Drawings.XLPicturePlacement.FreeFloating
-
-            Dim r As IXLCell = rPobjFile.Worksheet(vPstrPage).Cell(1, 20)
-            hoge.MoveTo(r)
+            ' ClosedXML pictures have no hidden state, so a hidden picture is deleted from this
+            ' sheet. An unknown id changes nothing.
+            If Not blnVisible And wsPage.Pictures.Contains(vPstrImgId) Then
+                wsPage.Pictures.Delete(vPstrImgId)
+            End If
         Catch ex As Exception
         End Try
 
@@ -881,12 +952,28 @@ ErrHand:
     Public Function sSuperFont(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPosRow As Integer, ByVal vPlngPosCol As Integer, ByVal vPstrIndexes As String) As Boolean
         Try
             If (String.IsNullOrEmpty(vPstrIndexes)) Then Return True
+            ' The positions are 1-based characters of the cell's text, separated by ",".
+            Dim rt As IXLRichText = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol).RichText
+            For Each strPos As String In vPstrIndexes.Split(","c)
+                rt.Substring(CInt(strPos) - 1, 1).VerticalAlignment = XLFontVerticalTextAlignmentValues.Superscript
+            Next
 
         Catch ex As Exception
         End Try
         Return True
     End Function
+    ''' <summary>
+    ''' Excel opens the saved file read-only, as sPrintFileWithPrinterId does, and exports it as
+    ''' PDF to vPstrFileName. The objects are not released: under Mono ReleaseComObject refuses
+    ''' what is not a real COM object.
+    ''' </summary>
     Public Function sExportPdf(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As Object, ByVal vPstrFileName As String) As Boolean
+        Dim app As New Excel.Application()
+        Dim book As Excel.Workbook = app.Workbooks.Open(CType(rPobjFile, XLWorkbook).CustomProperty("save_filename").Value, System.Reflection.Missing.Value, True)
+
+        book.ExportAsFixedFormat(Excel.XlFixedFormatType.xlTypePDF, vPstrFileName)
+        book.Close()
+        app.Quit()
         Return True
     End Function
 

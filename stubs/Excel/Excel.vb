@@ -36,7 +36,7 @@ Public Class Workbook
         Using book As New ClosedXML.Excel.XLWorkbook(Filename)
             For Each sheet In book.Worksheets
                 Worksheets.Items.Add(New Worksheet(Filename, sheet.Name,
-                    sheet.RowsUsed().Select(Function(row) String.Join(" ", row.CellsUsed().Select(Function(cell) cell.GetFormattedString())))))
+                    sheet.RowsUsed().Select(Function(row) String.Join(" ", row.CellsUsed().Select(Function(cell) cell.GetString())))))
             Next
         End Using
     End Sub
