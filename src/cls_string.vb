@@ -22,14 +22,13 @@ Public Class z0string
         '終端のNULL文字除去
         If (Asc(Right(returnString, 1)) = 0) Then
             returnString = returnString.Substring(0, returnString.Length - 1)
-            '２バイト文字の欠け
-        Else
-            ' The result is re-measured in bytes, and the last character is dropped when that
-            ' count, less startPosition-1, is one more than byteNum.
-            Dim returnLen As Integer = Encoding.GetEncoding(encType).GetByteCount(returnString) - startPosition + 1
-            If byteNum = returnLen - 1 Then
-                returnString = returnString.Substring(0, returnString.Length - 1)
-            End If
+        End If
+        '２バイト文字の欠け
+        ' The result is re-measured in bytes, and the last character, the half of a double-byte
+        ' one, is dropped when that count is one more than byteNum.
+        Dim returnLen As Integer = Encoding.GetEncoding(encType).GetByteCount(returnString)
+        If byteNum = returnLen - 1 Then
+            returnString = returnString.Substring(0, returnString.Length - 1)
         End If
         Return returnString
     End Function

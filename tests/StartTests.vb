@@ -33,6 +33,7 @@ Public Class StartTests
         Dim str As New z0string
         Assert.Equal(3, str.length("あa"))
         Assert.Equal("あ", str.midByte("aあb", 2, 2, "shift-jis"))
+        Assert.Equal("あ", str.midByte("aあいう", 2, 3, "shift-jis"))
         Assert.Equal("aあ", str.leftValue("aあb", 3))
     End Sub
 
