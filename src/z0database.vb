@@ -71,7 +71,7 @@ Class z0database
     ''' the row it returns.
     ''' </summary>
     Public Function doProcedure(ByVal vpstr_name As String, ByVal vplng_incount As Integer, ByVal vpobj_innames() As Object, ByVal vpobj_invalues() As Object,
-                                ByVal vplng_outcount As Integer, ByVal vpobj_outnames() As Object, ByVal rpobj_outvalues() As Object) As Boolean
+                                ByVal vplng_outcount As Integer, ByVal vpobj_outnames() As Object, ByRef rpobj_outvalues() As Object) As Boolean
         Dim strArgs As String = String.Empty
         Dim strArg As String
         Dim objParams As New List(Of Npgsql.NpgsqlParameter)
