@@ -40,7 +40,13 @@ ErrHand:
 
         On Error GoTo ErrHand
         If vPintMode = 1 Then
+            For Each xl_obj In rPclsApp.srcMap.Keys
+                xl_obj.ReferenceStyle = XLReferenceStyle.R1C1
+            Next
         Else
+            For Each xl_obj In rPclsApp.srcMap.Keys
+                xl_obj.ReferenceStyle = XLReferenceStyle.A1
+            Next
         End If
 
         sReferenceStyle = True     'normal return

@@ -36,6 +36,16 @@ Public Class SettingsTests
         Assert.Equal({3, 1, 10, 8}, {r1, c1, r2, c2})
     End Sub
 
+    <Theory>
+    <InlineData("1", XLReferenceStyle.R1C1)>
+    <InlineData("0", XLReferenceStyle.A1)>
+    Sub RptRefModeSetsTheReferenceStyle(ByVal mode As String, ByVal style As XLReferenceStyle)
+        NewReport(extra:="rptrefmode=" & mode)
+
+        Assert.Null(Run(Page("putcell(1,1,x)")))
+        Assert.Equal(style, New XLWorkbook(Saved().Single()).ReferenceStyle)
+    End Sub
+
     <Fact> Sub MissingTemplateIsLogged()
         NewReport(extra:="debuglogfile=debug.log")
         File.Delete("T01.xlsx")
