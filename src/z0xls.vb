@@ -37,17 +37,18 @@ ErrHand:
 
     Public Function sReferenceStyle(ByRef rPclsApp As z0xlsInfo, ByVal vPintMode As Short) As Boolean
         Dim xl_obj As Object
+        Dim xlStyle As XLReferenceStyle
 
         On Error GoTo ErrHand
         If vPintMode = 1 Then
-            For Each xl_obj In rPclsApp.srcMap.Keys
-                xl_obj.ReferenceStyle = XLReferenceStyle.R1C1
-            Next
+            xlStyle = XLReferenceStyle.R1C1
         Else
-            For Each xl_obj In rPclsApp.srcMap.Keys
-                xl_obj.ReferenceStyle = XLReferenceStyle.A1
-            Next
+            xlStyle = XLReferenceStyle.A1
         End If
+        ' Set on every workbook sCopyPageNewFile has made so far.
+        For Each xl_obj In rPclsApp.srcMap.Keys
+            xl_obj.ReferenceStyle = xlStyle
+        Next
 
         sReferenceStyle = True     'normal return
 ErrExit:

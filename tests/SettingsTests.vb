@@ -43,7 +43,7 @@ Public Class SettingsTests
         NewReport(extra:="rptrefmode=" & mode)
 
         Assert.Null(Run(Page("putcell(1,1,x)")))
-        Assert.Equal(style, New XLWorkbook(Saved().Single()).ReferenceStyle)
+        Assert.Equal(style, Sheet().Workbook.ReferenceStyle)
     End Sub
 
     <Fact> Sub MissingTemplateIsLogged()
