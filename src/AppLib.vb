@@ -63,6 +63,8 @@ L0:
 
 L1:
         lsetErrorException()
+        ' A connection that did not open is dropped, so a later connect opens a new one.
+        vpobj_db = Nothing
         Resume L0
     End Function
 
@@ -127,6 +129,8 @@ L0:
 
 L1:
         lsetErrorException()
+        ' A failed query leaves no record set, so closing it afterwards does nothing.
+        rpobj_rs = Nothing
         Resume L0
     End Function
     Public Sub closeResultset(ByRef rpobj_rs As z0oleDbRecordSet)
@@ -201,6 +205,8 @@ L1:
         ' With no transaction begun this does nothing and still returns True.
         If rpobj_db.clsTran Is Nothing = False Then
             rpobj_db.clsTran.Commit()
+            ' The finished transaction is dropped, so later commands run outside it.
+            rpobj_db.clsTran = Nothing
         End If
 
         blnRtn = True
@@ -221,6 +227,8 @@ L1:
         ' With no transaction begun this does nothing and still returns True.
         If rpobj_db.clsTran Is Nothing = False Then
             rpobj_db.clsTran.Rollback()
+            ' The finished transaction is dropped, so later commands run outside it.
+            rpobj_db.clsTran = Nothing
         End If
 
         blnRtn = True

@@ -173,7 +173,8 @@ Public Class z0string
             End If
             ReDim Preserve psArray(piIdx)
             psBuf = Mid(psData, piPos + 1, piPos1 - (piPos + 1))
-            piPos = piPos1
+            ' The next element starts after the whole separator.
+            piPos = piPos1 + Len(psSeparater) - 1
             psArray(piIdx) = psBuf
             piIdx = piIdx + 1
         Loop
@@ -187,11 +188,14 @@ Public Class z0string
     Public Function rightValue(ByVal psChar As String, ByVal piLen As Short) As String
         Dim piLen_ As Short
         Dim piStt As Short
-        piLen_ = Len(psChar)
-        ' Start is counted in characters but taken as a byte position. With half-width text,
-        ' rightValue("ABCDE",2) returns "DE".
+        piLen_ = length(psChar)
+        ' Start is the byte position piLen bytes before the end: rightValue("ABCDE",2) returns
+        ' "DE" and rightValue("あいう",4) "いう". A start on the second byte of a double-byte
+        ' character moves past it, so rightValue("あいう",3) returns "う".
         piStt = piLen_ - piLen + 1
         If piStt <= 0 Then piStt = 1
+        If length(leftValue(psChar, piStt - 1)) < piStt - 1 Then piStt = piStt + 1
+        If piStt > piLen_ Then Return ""
         rightValue = midValue(psChar, piStt, piLen)
     End Function
     '半角文字は１、全角文字は２と計算して、指定位置〜指定バイト数の文字列を返す
@@ -241,11 +245,11 @@ Public Class z0string
                 End If
             Case "up"
                 If roundValue < 0 Then
-                    ' Adding 0.99 before truncating moves only fractions of at least 0.01 away
-                    ' from zero. For example, 2.3 gives 3 but 2.005 gives 2.
-                    roundValue = Fix(roundValue - 0.99)
+                    ' After the same CStr round trip as "round", any fraction moves away from
+                    ' zero. For example, 2.3 and 2.005 give 3.
+                    roundValue = Math.Floor(CDbl(CStr(roundValue)))
                 Else
-                    roundValue = Fix(roundValue + 0.99)
+                    roundValue = Math.Ceiling(CDbl(CStr(roundValue)))
                 End If
             Case "down"
                 roundValue = Fix(CDbl(CStr(roundValue)))
@@ -335,7 +339,8 @@ Public Class z0string
         Dim strValue As String
         Dim lngPos As Short
         isInt = False
-        strValue = CStr(vpdbl_value)
+        ' Written without an exponent, so 0.00001 reads "0.00001" and not "1E-05".
+        strValue = vpdbl_value.ToString("0.##############################")
         lngPos = InStr(strValue, ".")
         ' Only digits after "." are checked. 2.5 gives False; 3 gives True.
         If lngPos Then
@@ -352,7 +357,8 @@ Public Class z0string
     Public Function getDecimalLength(ByVal vpdbl_value As Double) As Integer
         Dim strValue As String
         Dim lngPos As Short
-        strValue = CStr(vpdbl_value)
+        ' Written without an exponent, as in isInt.
+        strValue = vpdbl_value.ToString("0.##############################")
         lngPos = InStr(strValue, ".")
         If lngPos Then
             If Val(Mid(strValue, InStr(strValue, ".") + 1)) Then

@@ -453,7 +453,7 @@ Friend Class z0repTool
             Next i
         Else
             lvobj_outparams = Nothing
-            lvstr_here = Nothing
+            lvstr_outvalues = Nothing
         End If
         fc = lvcls_db.doProcedure(ls_prname, lvint_pc, lvobj_params, lvstr_here, lvint_opc, lvobj_outparams, lvstr_outvalues)
         If Not fc Then

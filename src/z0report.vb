@@ -1272,7 +1272,7 @@ ErrorHandler:
             ' One failing command stops the rest of this file and makes the whole run return
             ' False.
             If Not Me.ldispatchCmd(rPudtRpt, rPlngPageNo, strItems) Then
-                Exit Function
+                GoTo ExitHandler
             End If
         End While
 
@@ -1282,6 +1282,8 @@ ErrorHandler:
 
         Return True
 ExitHandler:
+        ' A failed command or an error still closes the command file.
+        If swRead IsNot Nothing Then swRead.Close()
         Exit Function
 ErrorHandler:
         Call ErrAction(rPudtRpt, "lcommandLoop")
@@ -2209,28 +2211,28 @@ ErrorHandler:
 
         ' アプリケーション起動
         If Not Me.lcmdInitApp(rPudtRpt) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 原本オープン
         If Not Me.lcmdOpenSrc(rPudtRpt) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 出力ファイルごとの繰り返し
         For lngIdx = 0 To (rPudtRpt.lngDatCount - 1)
             If Not Me.lcmdInitDst(rPudtRpt, lngIdx) Then        ' 出力初期化
-                Exit Function
+                GoTo ExitHandler
             End If
             If Not Me.lcommandLoop(rPudtRpt, lngIdx) Then       ' コマンド実行
-                Exit Function
+                GoTo ExitHandler
             End If
             If Not Me.lcmdSaveDst(rPudtRpt, lngIdx) Then        ' 出力保存
-                Exit Function
+                GoTo ExitHandler
             End If
             If blnOutput Then
                 If Not Me.lcmdPrintDst(rPudtRpt, lngIdx) Then   ' 出力印刷
-                    Exit Function
+                    GoTo ExitHandler
                 End If
             End If
             ' This clears blnOpenDst, which lcmdNewPage checks to decide whether to create a
@@ -2246,6 +2248,10 @@ ErrorHandler:
 
         Return True
 ExitHandler:
+        ' A failed step still closes the workbooks and ends the application.
+        Call Me.lcmdCloseDst(rPudtRpt, lngIdx)
+        Call Me.lcmdCloseSrc(rPudtRpt)
+        Call Me.lcmdTermApp(rPudtRpt)
         Exit Function
 ErrorHandler:
         Call ErrAction(rPudtRpt, "doPrint")
@@ -2265,34 +2271,34 @@ ErrorHandler:
 
         ' アプリケーション起動
         If Not Me.lcmdInitApp(rPudtRpt) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 原本オープン
         If Not Me.lcmdOpenSrc(rPudtRpt) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 出力初期化
         If Not Me.lcmdInitDst(rPudtRpt, 0) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 出力ファイルごとの繰り返し
         For lngIdx = 0 To (rPudtRpt.lngDatCount - 1)
             If Not Me.lcommandLoop(rPudtRpt, lngIdx) Then       ' コマンド実行
-                Exit Function
+                GoTo ExitHandler
             End If
         Next
 
         ' 出力保存
         If Not Me.lcmdSaveDst(rPudtRpt, 0) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 出力印刷
         If Not Me.lcmdPrintDst(rPudtRpt, 0) Then
-            Exit Function
+            GoTo ExitHandler
         End If
 
         ' 出力クローズ
@@ -2306,6 +2312,10 @@ ErrorHandler:
 
         Return True
 ExitHandler:
+        ' A failed step still closes the workbooks and ends the application.
+        Call Me.lcmdCloseDst(rPudtRpt, 0)
+        Call Me.lcmdCloseSrc(rPudtRpt)
+        Call Me.lcmdTermApp(rPudtRpt)
         Exit Function
 ErrorHandler:
         Call ErrAction(rPudtRpt, "doPrintSet")
@@ -2395,6 +2405,12 @@ ErrorHandler:
         ' Assigned through the function name so the log line under ExitHandler reports True.
         doPreview = True
 ExitHandler:
+        ' A failed step still closes the workbooks and ends the application.
+        If Not doPreview Then
+            Call Me.lcmdCloseDst(rPudtRpt, 0)
+            Call Me.lcmdCloseSrc(rPudtRpt)
+            Call Me.lcmdTermApp(rPudtRpt, False)
+        End If
         z0logger.debug(rPudtRpt.strPID & ",doPreview() = " & doPreview.ToString())
         Exit Function
 ErrorHandler:

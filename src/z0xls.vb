@@ -176,7 +176,11 @@ ErrHand:
                 For Each s As String In srcList
                     rPobjFile.Worksheet(s).Delete()
                 Next
+                ' Emptied, so a second save does not delete them again.
+                srcList.Clear()
             End If
+            ' The name of an earlier save is replaced.
+            rPobjFile.CustomProperties.Delete("save_filename")
             rPobjFile.SaveAs(vPstrFileName)
             ' This is added after SaveAs, so the written file does not carry it.
             ' sPrintFileWithPrinterId reads it to find the path to print, so a workbook must be
@@ -465,11 +469,13 @@ ErrHand:
                     End Try
                 Next
             Loop
-            parser.Close()
         Catch ex As Exception
 
             z0logger.debug(ex.Message)
             Throw ex
+        Finally
+            ' Closed on every path, so a failed import does not keep the file open.
+            parser.Close()
         End Try
         Return True
 
@@ -565,9 +571,9 @@ ErrHand:
                         Exit For
                     End If
                 Next
-                ' Once such a merge is met, no further merges are added for this row.
+                ' Such a merge is skipped, and the row's other merges are still added.
                 If blnAlreadyExist = True Then
-                    Exit For
+                    Continue For
                 End If
                 wsDst.Range(rowIdxDst, srcMerge.RangeAddress.FirstAddress.ColumnNumber, rowIdxDst, srcMerge.RangeAddress.LastAddress.ColumnNumber).Merge(False)
             Next

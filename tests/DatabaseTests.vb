@@ -94,7 +94,11 @@ printreport(1,false)"))
         Dim rs As z0oleDbRecordSet = Nothing
         Exec("DROP TABLE IF EXISTS t_tran; CREATE TABLE t_tran (n integer, d float8)")
 
+        ' A refused connection leaves nothing behind, so the retry opens one.
+        Assert.False(db.connect(conn, "Host=127.0.0.1;Port=1;Username=postgres"))
         Assert.True(db.connect(conn, DbConnection))
+        Assert.False(db.openResultset(conn, rs, "SELECT no_such_column"))
+        db.closeResultset(rs)
         Assert.True(db.tranBegin(conn) And db.execute(conn, "INSERT INTO t_tran (n) VALUES (1)") And db.tranRollback(conn))
         Assert.True(db.tranBegin(conn) And db.execute(conn, "INSERT INTO t_tran (n) VALUES (2)") And db.tranCommit(conn))
         Assert.True(db.openResultset(conn, rs, "SELECT n, d, NULL::integer AS e FROM t_tran"), db.getLastError())

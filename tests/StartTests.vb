@@ -35,6 +35,9 @@ Public Class StartTests
         Assert.Equal("あ", str.midByte("aあb", 2, 2, "shift-jis"))
         Assert.Equal("あ", str.midByte("aあいう", 2, 3, "shift-jis"))
         Assert.Equal("aあ", str.leftValue("aあb", 3))
+        Assert.Equal("いう", str.rightValue("あいう", 4))
+        Assert.Equal("う", str.rightValue("あいう", 3))
+        Assert.Equal("", str.rightValue("aあ", 1))
     End Sub
 
     <Fact> Sub Tokens()
@@ -62,7 +65,7 @@ Public Class StartTests
         Assert.Equal(2.35, str.roundValue(2.345, 2, "round"))
         Assert.Equal(-2.35, str.roundValue(-2.345, 2, "ROUND"))
         Assert.Equal(3.0, str.roundValue(2.3, 0, "up"))
-        Assert.Equal(2.0, str.roundValue(2.005, 0, "up"))
+        Assert.Equal(3.0, str.roundValue(2.005, 0, "up"))
         Assert.Equal(2.0, str.roundValue(2.99, 0, "down"))
         Assert.Equal(1.234, str.roundValue(1.234, 2, "other"))
     End Sub
