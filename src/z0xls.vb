@@ -210,8 +210,8 @@ ErrHand:
         Dim i As Integer
 
         Dim app As Excel.Application = Nothing
-        Dim sheets As Excel.Workbooks = Nothing
-        Dim sheet As Excel.Workbook = Nothing
+        Dim workbooks As Excel.Workbooks = Nothing
+        Dim workbook As Excel.Workbook = Nothing
         Dim worksheets As Excel.Sheets = Nothing
 
         Try
@@ -223,10 +223,10 @@ ErrHand:
             app.DisplayAlerts = False
             app.ScreenUpdating = False
 
-            sheets = app.Workbooks
-            sheet = sheets.Open(strFileName, System.Reflection.Missing.Value, True, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
+            workbooks = app.Workbooks
+            workbook = workbooks.Open(strFileName, System.Reflection.Missing.Value, True, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value, System.Reflection.Missing.Value)
 
-            worksheets = sheet.Worksheets
+            worksheets = workbook.Worksheets
 
             Dim max As Integer = worksheets.Count
 
@@ -270,21 +270,21 @@ ErrHand:
                 End Try
             End If
 
-            If Not (sheet Is Nothing) Then
+            If Not (workbook Is Nothing) Then
                 Try
-                    sheet.Close()
+                    workbook.Close()
                 Catch ignored3 As Exception
                 Finally
-                    Marshal.ReleaseComObject(sheet)
+                    Marshal.ReleaseComObject(workbook)
 
                 End Try
             End If
-            If Not (sheets Is Nothing) Then
+            If Not (workbooks Is Nothing) Then
                 Try
-                    sheets.Close()
+                    workbooks.Close()
                 Catch ignored4 As Exception
                 Finally
-                    Marshal.ReleaseComObject(sheets)
+                    Marshal.ReleaseComObject(workbooks)
                 End Try
             End If
 
@@ -328,12 +328,12 @@ ErrHand:
 
         rPobjFileDst.Worksheet(vPstrPageSrc).CopyTo(rPobjFileDst, vPstrPageDst, rPobjFileDst.Worksheet(vPstrPrepageDst).Position + 1)
 
-        Dim wsNewPage As IXLPageSetup = rPobjFileDst.Worksheet(vPstrPageDst).PageSetup
+        Dim newPageSetup As IXLPageSetup = rPobjFileDst.Worksheet(vPstrPageDst).PageSetup
 
 
         ''////とりあえず適当に
-        If wsNewPage.Scale < 100 Then
-            wsNewPage.FitToPages(1, 0)
+        If newPageSetup.Scale < 100 Then
+            newPageSetup.FitToPages(1, 0)
         End If
 
         sCopyPage = True     'normal return
@@ -359,21 +359,21 @@ ErrHand:
         rPclsApp.fsList.Add(fs)
         rPobjFileDst = New ClosedXML.Excel.XLWorkbook(fs, XLEventTracking.Disabled)
 
-        Dim dstSheet As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageSrc)
-        dstSheet.CopyTo(rPobjFileDst, vPstrPageDst)
+        Dim srcSheet As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageSrc)
+        srcSheet.CopyTo(rPobjFileDst, vPstrPageDst)
 
         '2015/6/16bug fix
-        Dim copyedSheet As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageDst)
+        Dim copiedSheet As IXLWorksheet = rPobjFileDst.Worksheet(vPstrPageDst)
 
         ' Print-title rows are copied only when both the first and the last row are set.
-        If dstSheet.PageSetup.FirstRowToRepeatAtTop > 0 And dstSheet.PageSetup.LastRowToRepeatAtTop > 0 Then
-            copyedSheet.PageSetup.SetRowsToRepeatAtTop(dstSheet.PageSetup.FirstRowToRepeatAtTop, dstSheet.PageSetup.LastRowToRepeatAtTop)
+        If srcSheet.PageSetup.FirstRowToRepeatAtTop > 0 And srcSheet.PageSetup.LastRowToRepeatAtTop > 0 Then
+            copiedSheet.PageSetup.SetRowsToRepeatAtTop(srcSheet.PageSetup.FirstRowToRepeatAtTop, srcSheet.PageSetup.LastRowToRepeatAtTop)
         End If
-        Dim wsNewPage As IXLPageSetup = rPobjFileDst.Worksheet(vPstrPageDst).PageSetup
+        Dim newPageSetup As IXLPageSetup = rPobjFileDst.Worksheet(vPstrPageDst).PageSetup
 
         ''////とりあえず適当に
-        If wsNewPage.Scale < 100 Then
-            wsNewPage.FitToPages(1, 0)
+        If newPageSetup.Scale < 100 Then
+            newPageSetup.FitToPages(1, 0)
         End If
 
         'delete page
@@ -427,9 +427,9 @@ ErrHand:
     ''' column. For example, a start of 5,2 puts the first record in B5, C5 and so on.
     ''' </summary>
     Public Function sImport(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngStartRow As Integer, ByVal vPlngStartCol As Integer, ByVal vPstrFileName As String) As Boolean
-        Dim csv As IXLWorksheet
+        Dim wsPage As IXLWorksheet
 
-        csv = rPobjFile.Worksheet(vPstrPage)
+        wsPage = rPobjFile.Worksheet(vPstrPage)
 
         Dim parser As New TextFieldParser(vPstrFileName, System.Text.Encoding.Default)
         parser.TextFieldType = FieldType.Delimited
@@ -442,9 +442,9 @@ ErrHand:
             Dim r As Integer = vPlngStartRow - 1
             Do Until parser.EndOfData
                 r = r + 1
-                Dim collum As String() = parser.ReadFields()
+                Dim fields As String() = parser.ReadFields()
                 Dim l As Integer = vPlngStartCol - 1
-                For Each cell As String In collum
+                For Each cell As String In fields
                     Try
                         l = l + 1
                         Dim i As Decimal = 0
@@ -453,14 +453,14 @@ ErrHand:
                         ' as getCsvString writes text, is a formula as in sSetValue. Other non-empty
                         ' fields get a leading apostrophe.
                         If Decimal.TryParse(cell, i) Then
-                            csv.Cell(r, l).Value = i
+                            wsPage.Cell(r, l).Value = i
                         ElseIf Left(cell, 1) = "=" Then
-                            csv.Cell(r, l).FormulaR1C1 = cell
+                            wsPage.Cell(r, l).FormulaR1C1 = cell
                         Else
                             If Not String.IsNullOrEmpty(cell) Then
-                                csv.Cell(r, l).Value = "'" & cell
+                                wsPage.Cell(r, l).Value = "'" & cell
                             Else
-                                csv.Cell(r, l).Value = cell
+                                wsPage.Cell(r, l).Value = cell
                             End If
                         End If
                     Catch ex As Exception
@@ -555,9 +555,9 @@ ErrHand:
 
             'mergeList
             Dim dstMergeRanges As New ArrayList
-            For Each srcMerge As IXLRange In wsDst.MergedRanges
-                If srcMerge.RangeAddress.FirstAddress.RowNumber = rowIdxDst Then
-                    dstMergeRanges.Add(srcMerge)
+            For Each dstMerge As IXLRange In wsDst.MergedRanges
+                If dstMerge.RangeAddress.FirstAddress.RowNumber = rowIdxDst Then
+                    dstMergeRanges.Add(dstMerge)
                 End If
             Next
 
@@ -929,10 +929,10 @@ ErrHand:
         Dim st As String
         Try
             Dim wsPage As IXLWorksheet = rPobjFile.Worksheet(vPstrPage)
-            Dim hoge As Drawings.IXLPicture = wsPage.AddPicture(str_imageFilename)
-            hoge.Placement = Drawings.XLPicturePlacement.FreeFloating
+            Dim picture As Drawings.IXLPicture = wsPage.AddPicture(str_imageFilename)
+            picture.Placement = Drawings.XLPicturePlacement.FreeFloating
             Dim r As IXLCell = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol)
-            hoge.MoveTo(r)
+            picture.MoveTo(r)
         Catch ex As Exception
             'ロゴの値がないと起こりうる
         End Try
