@@ -65,7 +65,6 @@ ErrHand:
     ''' </summary>
     Public Sub sTerm(ByRef rPclsApp As z0xlsInfo, Optional vPblnQuit As Boolean = True)
         Dim fs As FileStream
-        Dim rc As Int32
         On Error GoTo ErrHand
 
         For Each fs In rPclsApp.fsList
@@ -89,11 +88,10 @@ ErrHand:
         For Each e As String In rPclsApp.outputList
             Try
                 If (Not String.IsNullOrEmpty(rptExt)) Then
-                    Dim tmp As String = rptExt
                     ' rptExt has the form "name:args". "conv:-x" runs conv.exe from this
                     ' assembly's folder with -x "file". Without a ':' ary(1) throws, the empty
                     ' Catch skips the helper, and the file is still opened.
-                    Dim ary() As String = tmp.Split(CChar(":"))
+                    Dim ary() As String = rptExt.Split(":"c)
 
                     Dim s As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
                     Dim p As System.Diagnostics.ProcessStartInfo = New System.Diagnostics.ProcessStartInfo()
@@ -125,7 +123,7 @@ ErrHand:
             End If
 
             ' Not wrapped in Try, so a failure to open a file propagates to the caller.
-            Dim p2 As System.Diagnostics.Process = System.Diagnostics.Process.Start(prcsStartInf)
+            System.Diagnostics.Process.Start(prcsStartInf)
         Next
         Return True
     End Function
@@ -385,7 +383,6 @@ ErrHand:
             End If
         Next
 
-        Dim bugfix As Boolean = False ''とりあえず2015/06/15現在.
         ' srcMap is keyed by workbook instance. Each call creates a new workbook, so the key is
         ' always new here.
         rPclsApp.srcMap.Add(rPobjFileDst, delPageList)
@@ -548,7 +545,6 @@ ErrHand:
 
             If lngUseCol > 0 Then
                 For c As Integer = 1 To lngUseCol
-                    Dim hmm As Boolean = True
                     wsDst.Row(rowIdxDst).Cell(c).Style = wsSrc.Row(rowIdxSrc).Cell(c).Style
                 Next
             End If
@@ -655,7 +651,6 @@ ErrHand:
 
         Dim r As IXLCell = rPobjFile.Worksheet(vPstrPage).Cell(vPlngPosRow, vPlngPosCol)
         Dim i As Decimal = 0
-        Dim h As Boolean = True
         If (String.IsNullOrEmpty(vPstrValue)) Then
             r.Value = vPstrValue
         Else
@@ -733,9 +728,8 @@ ErrHand:
         Dim frmRng As IXLRange = Nothing
         Dim i As Integer
 
-        Dim [nothing] As Object = Nothing
         On Error GoTo ErrHand
-        Dim tmpBorder As Integer = XLBorderStyleValues.Thin
+        Dim borderStyle As XLBorderStyleValues = XLBorderStyleValues.Thin
         'Bad but, only support thin border
 
         wsNew = rPobjFile.Worksheet(vPstrPage)
@@ -745,17 +739,17 @@ ErrHand:
                 Select Case i
 
                     Case 1
-                        frmRng.Style.Border.SetTopBorder(tmpBorder)
+                        frmRng.Style.Border.SetTopBorder(borderStyle)
                     Case 2
-                        frmRng.Style.Border.SetLeftBorder(tmpBorder)
+                        frmRng.Style.Border.SetLeftBorder(borderStyle)
                     Case 3
-                        frmRng.Style.Border.SetBottomBorder(tmpBorder)
+                        frmRng.Style.Border.SetBottomBorder(borderStyle)
                     Case 4
-                        frmRng.Style.Border.SetRightBorder(tmpBorder)
+                        frmRng.Style.Border.SetRightBorder(borderStyle)
                     Case 5
-                        frmRng.Style.Border.SetInsideBorder(tmpBorder)
+                        frmRng.Style.Border.SetInsideBorder(borderStyle)
                     Case 6
-                        frmRng.Style.Border.SetInsideBorder(tmpBorder)
+                        frmRng.Style.Border.SetInsideBorder(borderStyle)
 
                 End Select
             End If
@@ -926,7 +920,6 @@ ErrHand:
     ''' swallowed, and the result is still True.
     ''' </summary>
     Public Function sAddImage(ByRef rPclsApp As z0xlsInfo, ByRef rPobjFile As XLWorkbook, ByVal vPstrPage As String, ByVal vPlngPosRow As Integer, ByVal vPlngPosCol As Integer, ByVal dbl_add_x As Double, ByVal dbl_add_y As Double, ByVal dbl_size_x As Double, ByVal dbl_size_y As Double, ByVal str_imageFilename As String) As Boolean
-        Dim st As String
         Try
             Dim wsPage As IXLWorksheet = rPobjFile.Worksheet(vPstrPage)
             Dim picture As Drawings.IXLPicture = wsPage.AddPicture(str_imageFilename)
