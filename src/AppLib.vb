@@ -674,7 +674,7 @@ Class z0repInfo
     Private MstrPathDat As String                                   'データファイルフォルダパス
     Private MstrPathCmd As String                                   'コマンドファイルフォルダパス
     Private MintFileDat As Short                                    'データファイルハンドル
-    Private MintFileCmd As StreamWriter                                   'コマンドファイルハンドル
+    Private MobjFileCmd As StreamWriter                                   'コマンドファイルハンドル
     Private MlngDatCount As Integer                                 'データファイルのレコード数	
     Private MintFilenameDstCnt As Short                             '
     Private MstrFilenameDst() As String                             '優先して使用するファイル名
@@ -709,7 +709,7 @@ Class z0repInfo
         MobjSrc = Nothing
     End Sub
     ''' <summary>
-    ''' Only references are dropped here. The StreamWriter in intFileCmd is not closed, so its
+    ''' Only references are dropped here. The StreamWriter in objFileCmd is not closed, so its
     ''' owner must close it.
     ''' </summary>
     Protected Overrides Sub Finalize()
@@ -780,12 +780,12 @@ Class z0repInfo
             MintFileDat = Value
         End Set
     End Property
-    Public Property intFileCmd() As StreamWriter
+    Public Property objFileCmd() As StreamWriter
         Get
-            intFileCmd = MintFileCmd
+            objFileCmd = MobjFileCmd
         End Get
         Set(ByVal Value As StreamWriter)
-            MintFileCmd = Value
+            MobjFileCmd = Value
         End Set
     End Property
     Public Property lngDatCount() As Integer

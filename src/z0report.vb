@@ -1250,17 +1250,17 @@ ErrorHandler:
         ' 　　　: rPlngPageNo：データページ
         ' 備考  : 
         ' --------------------------------------------------
-        Dim swRead As StreamReader
+        Dim srRead As StreamReader
         Dim strLine As String
         Dim strItems() As String = Nothing
         On Error GoTo ErrorHandler
 
         ' コマンドファイルオープン
-        swRead = New StreamReader(rPudtRpt.strFilenameCmd(rPlngPageNo), System.Text.Encoding.UTF8)
+        srRead = New StreamReader(rPudtRpt.strFilenameCmd(rPlngPageNo), System.Text.Encoding.UTF8)
 
         ' データ読込
-        While swRead.Peek <> -1
-            strLine = swRead.ReadLine()
+        While srRead.Peek <> -1
+            strLine = srRead.ReadLine()
             ' データの終わり（改行だけ）に達した？
             If Trim(strLine) = "" Then
                 Exit While
@@ -1277,13 +1277,13 @@ ErrorHandler:
         End While
 
         ' コマンドファイルクローズ
-        swRead.Close()
-        swRead = Nothing
+        srRead.Close()
+        srRead = Nothing
 
         Return True
 ExitHandler:
         ' A failed command or an error still closes the command file.
-        If swRead IsNot Nothing Then swRead.Close()
+        If srRead IsNot Nothing Then srRead.Close()
         Exit Function
 ErrorHandler:
         Call ErrAction(rPudtRpt, "lcommandLoop")
@@ -1365,7 +1365,7 @@ ErrorHandler:
         ' Resets the counters, so openDat numbering restarts at index 0. Data files opened before
         ' this call are not replayed.
         rPudtRpt.intFileDat = 0
-        rPudtRpt.intFileCmd = Nothing
+        rPudtRpt.objFileCmd = Nothing
         rPudtRpt.lngDatCount = 0
 
         Return True
@@ -1523,7 +1523,7 @@ ErrorHandler:
         ' The writer buffers its output, so the command file is complete on disk only after
         ' closeDat. closeDat must therefore run before doPrint, doPrintSet or doPreview reads it
         ' back.
-        rPudtRpt.intFileCmd = New StreamWriter(rPudtRpt.strFilenameCmd(lngDatCount), False, System.Text.Encoding.UTF8)
+        rPudtRpt.objFileCmd = New StreamWriter(rPudtRpt.strFilenameCmd(lngDatCount), False, System.Text.Encoding.UTF8)
         rPudtRpt.lngDatCount = rPudtRpt.lngDatCount + 1
 
         Return True
@@ -1551,9 +1551,9 @@ ErrorHandler:
             rPudtRpt.intFileDat = 0
         End If
 
-        If Not rPudtRpt.intFileCmd Is Nothing Then
-            rPudtRpt.intFileCmd.Close()
-            rPudtRpt.intFileCmd = Nothing
+        If Not rPudtRpt.objFileCmd Is Nothing Then
+            rPudtRpt.objFileCmd.Close()
+            rPudtRpt.objFileCmd = Nothing
         End If
 ExitHandler:
         Exit Sub
@@ -1645,7 +1645,7 @@ ErrorHandler:
         ' The value is read back as the template sheet to copy. The output sheet itself is named
         ' from the data index during replay.
         strCmd = strCmd + MC_CMDDELIMITER + vPstrPage
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1669,7 +1669,7 @@ ErrorHandler:
 
         strCmd = MC_CMD_PAGENAME
         strCmd = strCmd + MC_CMDDELIMITER + vPstrPage
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1694,7 +1694,7 @@ ErrorHandler:
         strCmd = MC_CMD_IMPORT
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1724,7 +1724,7 @@ ErrorHandler:
         strCmd = MC_CMD_SETSRC
         strCmd = strCmd + MC_CMDDELIMITER + vPstrPage
 
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1750,7 +1750,7 @@ ErrorHandler:
         strCmd = MC_CMD_SETFIRSTPAGENUMBER
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPageNo
 
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1777,7 +1777,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1804,7 +1804,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1831,7 +1831,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1858,7 +1858,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1884,7 +1884,7 @@ ErrorHandler:
         ' The trailing delimiter leaves an empty field after the keyword. lcmdCellsFit reads no
         ' fields.
         strCmd = strCmd + MC_CMDDELIMITER
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
         Return True
 ExitHandler:
         Exit Function
@@ -1918,7 +1918,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngLineStyle
         strCmd = strCmd & MC_CMDDELIMITER & vPlngWeight
         strCmd = strCmd & MC_CMDDELIMITER & vPlngColorIndex
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1944,7 +1944,7 @@ ErrorHandler:
         strCmd = MC_CMD_SETHEADER
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPos
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1970,7 +1970,7 @@ ErrorHandler:
         strCmd = MC_CMD_SETFOOTER
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPos
         strCmd = strCmd + MC_CMDDELIMITER + vPstrValue
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -1994,7 +1994,7 @@ ErrorHandler:
 
         strCmd = MC_CMD_VPAGEBREAK
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosCol
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2018,7 +2018,7 @@ ErrorHandler:
 
         strCmd = MC_CMD_HPAGEBREAK
         strCmd = strCmd & MC_CMDDELIMITER & vPlngPosRow
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2054,7 +2054,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngHedEndRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngMeiStartRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngMeiEndRow
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2095,7 +2095,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcStartCol
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcEndRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcEndCol
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2126,7 +2126,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngDstEndRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcStartRow
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcEndRow
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2156,7 +2156,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngStartCol
         strCmd = strCmd & MC_CMDDELIMITER & vPlngMergeRowSize
         strCmd = strCmd & MC_CMDDELIMITER & vPlngMergeColSize
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2187,7 +2187,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & vPlngDstEndCol
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcStartCol
         strCmd = strCmd & MC_CMDDELIMITER & vPlngSrcEndCol
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2435,7 +2435,7 @@ ErrorHandler:
 
         strCmd = MC_CMD_SETDSTPREFIX
         strCmd = strCmd + MC_CMDDELIMITER + vPstrPrefixDst
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2518,7 +2518,7 @@ ErrorHandler:
         strCmd = strCmd & MC_CMDDELIMITER & dbl_size_x
         strCmd = strCmd & MC_CMDDELIMITER & dbl_size_y
         strCmd = strCmd + MC_CMDDELIMITER + str_imageFilename
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2546,7 +2546,7 @@ ErrorHandler:
         strCmd = MC_CMD_SHOWIMAGE
         strCmd = strCmd + MC_CMDDELIMITER + vPstrId
         strCmd = strCmd + MC_CMDDELIMITER + vPstrFlg
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2580,7 +2580,7 @@ ErrorHandler:
         ' The file is looked up and copied only when the command is replayed, so it must still
         ' exist then. A missing file is skipped without error.
         strCmd = strCmd + MC_CMDDELIMITER + str_imageFilename
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2604,7 +2604,7 @@ ErrorHandler:
         strCmd = MC_CMD_SETSHEETPREFIX
         ' Replayed exactly like PAGENAME: the text is put in front of the current sheet name.
         strCmd = strCmd + MC_CMDDELIMITER + vPstrPrefixSheet
-        Me.cmdPrintLine(rPudtRpt.intFileCmd, strCmd)
+        Me.cmdPrintLine(rPudtRpt.objFileCmd, strCmd)
 
         Return True
 ExitHandler:
@@ -2654,11 +2654,6 @@ ErrorHandler:
         ' 出力ファイル名からPDFファイル名を求める
         Dim strFileName As String = rPudtRpt(vPlngPageNo).Replace(".xlsx", ".pdf")
 
-        Dim proc As Process = Nothing
-
-        'ファイルの拡張子
-        Dim ext As String = System.IO.Path.GetExtension(strFileName)
-
         '関連アプリのパス取得
         Dim sb As New System.Text.StringBuilder(1024)
         ' The program associated with the file is looked up, then started with the path in quotes
@@ -2666,7 +2661,7 @@ ErrorHandler:
         FindExecutable(strFileName, Nothing, sb)
 
         'デフォルトのアプリケーションで開く
-        proc = System.Diagnostics.Process.Start(sb.ToString(), """" & strFileName & """")
+        System.Diagnostics.Process.Start(sb.ToString(), """" & strFileName & """")
 
         Return True
 ExitHandler:
