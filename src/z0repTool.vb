@@ -60,7 +60,7 @@ Friend Class z0repTool
 
 
     '---クラス終了処理
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
 
         '---全オブジェクトの解放
         lunloadAllObjects()
@@ -346,8 +346,7 @@ Friend Class z0repTool
 
         ' The first parameter converts to Boolean. When it is false, lvcls_db stays Nothing, and
         ' any later database command or "@" reference fails.
-        Dim fc As Boolean = vpstr_params(0)
-        lvbln_dbuse = fc
+        lvbln_dbuse = vpstr_params(0)
         If lvbln_dbuse Then
             lvcls_db = z1daoFactory.getDao
             If Not lvcls_db.connect() Then
@@ -402,7 +401,7 @@ Friend Class z0repTool
         Dim ls_tmp As String
         Dim lvstr_names() As String = Nothing
         Dim lvstr_values() As String = Nothing
-        Dim lvstr_here() As Object = Nothing
+        Dim lvstr_invalues() As Object = Nothing
         Dim lvobj_params() As Object
         Dim lvint_opc As Integer
         Dim lvobj_outparams() As Object = Nothing
@@ -413,37 +412,37 @@ Friend Class z0repTool
         '---get prparams
         ls_prparams = getArgString(vpstr_params(1))
         ls_tmp = getArgString(vpstr_params(2))
-        ' Trailing Chr(8) separators are trimmed so the split does not yield an empty final name
+        ' Trailing vbBack separators are trimmed so the split does not yield an empty final name
         ' or value.
-        If Right(ls_prparams, 1) = Chr(8) Then
+        If Right(ls_prparams, 1) = vbBack Then
             ls_prparams = Left(ls_prparams, Len(ls_prparams) - 1)
         End If
-        lvcls_str.split_Renamed(ls_prparams, Chr(8), lvstr_names)
-        If Right(ls_tmp, 1) = Chr(8) Then
+        lvcls_str.split_Renamed(ls_prparams, vbBack, lvstr_names)
+        If Right(ls_tmp, 1) = vbBack Then
             ls_tmp = Left(ls_tmp, Len(ls_tmp) - 1)
         End If
-        lvcls_str.split_Renamed(ls_tmp, Chr(8), lvstr_values)
+        lvcls_str.split_Renamed(ls_tmp, vbBack, lvstr_values)
         lvint_pc = lvcls_str.getArraySize(lvstr_names, 1)
         If lvint_pc > 0 Then
             ReDim lvobj_params(0 To lvint_pc - 1)
-            ReDim lvstr_here(0 To lvint_pc - 1)
+            ReDim lvstr_invalues(0 To lvint_pc - 1)
             ' Names get an "@" prefix. There must be at least as many values as names, because
             ' values are taken by the same index.
             For i = 0 To lvint_pc - 1
                 lvobj_params(i) = "@" + lvstr_names(i)
-                lvstr_here(i) = lvstr_values(i)
+                lvstr_invalues(i) = lvstr_values(i)
             Next i
         Else
             lvobj_params = Nothing
-            lvstr_here = Nothing
+            lvstr_invalues = Nothing
         End If
         '---Output除外16.4.6
         '---set outparams
         ls_prparams = getArgString(vpstr_params(3))
-        If Right(ls_prparams, 1) = Chr(8) Then
+        If Right(ls_prparams, 1) = vbBack Then
             ls_prparams = Left(ls_prparams, Len(ls_prparams) - 1)
         End If
-        lvcls_str.split_Renamed(ls_prparams, Chr(8), lvstr_outnames)
+        lvcls_str.split_Renamed(ls_prparams, vbBack, lvstr_outnames)
         lvint_opc = lvcls_str.getArraySize(lvstr_outnames, 1)
         If lvint_opc > 0 Then
             ReDim lvobj_outparams(0 To lvint_opc - 1)
@@ -455,7 +454,7 @@ Friend Class z0repTool
             lvobj_outparams = Nothing
             lvstr_outvalues = Nothing
         End If
-        fc = lvcls_db.doProcedure(ls_prname, lvint_pc, lvobj_params, lvstr_here, lvint_opc, lvobj_outparams, lvstr_outvalues)
+        fc = lvcls_db.doProcedure(ls_prname, lvint_pc, lvobj_params, lvstr_invalues, lvint_opc, lvobj_outparams, lvstr_outvalues)
         If Not fc Then
             lsetError(lvcls_db.getLastError)
             Exit Function
@@ -735,7 +734,7 @@ Friend Class z0repTool
         setValNumber(ls_key, vpdbl_result)
         leditRealDiv = True
     End Function
-    '---diffを行なう
+    '---compareを行なう
     Private Function leditCompare(ByVal vplng_paramcount As Integer, ByRef vpstr_params() As String) As Boolean
 
         Dim ls_key As String
@@ -1095,15 +1094,15 @@ Friend Class z0repTool
             lvint_imageCnt += 1
 
             ' The file always gets a .png name, whatever the bytes are.
-            Dim gifPath As String = lvcls_repinf.strPathDat & lvcls_repinf.strSID & "_image_" & lvint_imageCnt & ".png"
+            Dim imagePath As String = lvcls_repinf.strPathDat & lvcls_repinf.strSID & "_image_" & lvint_imageCnt & ".png"
             Dim data() As Byte = decodeDbBytea(lvbyte_value)
 
-            File.WriteAllBytes(gifPath, data)
+            File.WriteAllBytes(imagePath, data)
 
             If lvobj_imageMap.ContainsKey(ls_frId) = True Then
                 lvobj_imageMap.Remove(ls_frId)
             End If
-            lvobj_imageMap.Add(ls_frId, gifPath)
+            lvobj_imageMap.Add(ls_frId, imagePath)
         Else
             Try
                 If lvobj_imageMap.ContainsKey(ls_frId) = True Then
@@ -1292,7 +1291,7 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rawoffs As Integer
+        Dim ll_rowoffs As Integer
         Dim ll_coloffs As Integer
         Dim ll_rowwidth As Integer
         Dim ll_colwidth As Integer
@@ -1301,7 +1300,7 @@ Friend Class z0repTool
         Dim ll_g As Integer
         Dim ll_b As Integer
         ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rawoffs = Val(getArgString(vpstr_params(1)))
+        ll_rowoffs = Val(getArgString(vpstr_params(1)))
         ll_colpos = Val(getArgString(vpstr_params(2)))
         ll_coloffs = Val(getArgString(vpstr_params(3)))
         ll_rowwidth = Val(getArgString(vpstr_params(4)))
@@ -1313,7 +1312,7 @@ Friend Class z0repTool
 
         ' The border rectangle starts at position plus offset and spans the given width. Row 5,
         ' offset 2 and width 3 cover rows 7 to 9.
-        fc = lvcls_rep.putCmdSetBorder(lvcls_repinf, ll_rowpos + ll_rawoffs, ll_colpos + ll_coloffs, ll_rowpos + ll_rawoffs + ll_rowwidth - 1, ll_colpos + ll_coloffs + ll_colwidth - 1, ls_position, ll_r, ll_g, ll_b)
+        fc = lvcls_rep.putCmdSetBorder(lvcls_repinf, ll_rowpos + ll_rowoffs, ll_colpos + ll_coloffs, ll_rowpos + ll_rowoffs + ll_rowwidth - 1, ll_colpos + ll_coloffs + ll_colwidth - 1, ls_position, ll_r, ll_g, ll_b)
         If Not fc Then
             Exit Function
         End If
@@ -1327,15 +1326,15 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rawoffs As Integer
+        Dim ll_rowoffs As Integer
         Dim ll_coloffs As Integer
 
         ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rawoffs = Val(getArgString(vpstr_params(1)))
+        ll_rowoffs = Val(getArgString(vpstr_params(1)))
         ll_colpos = Val(getArgString(vpstr_params(2)))
         ll_coloffs = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_rowpos + ll_rawoffs, ll_rowpos + ll_rawoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
+        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_rowpos + ll_rowoffs, ll_rowpos + ll_rowoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
         If Not fc Then
             Exit Function
         End If
@@ -1349,19 +1348,18 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rawoffs As Integer
+        Dim ll_rowoffs As Integer
         Dim ll_coloffs As Integer
 
         ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rawoffs = Val(getArgString(vpstr_params(1)))
+        ll_rowoffs = Val(getArgString(vpstr_params(1)))
         ll_colpos = Val(getArgString(vpstr_params(2)))
-        ll_coloffs = Val(getArgString(vpstr_params(3)))
         ll_coloffs = Val(getArgString(vpstr_params(3)))
 
         ' Rows run from the row position for the second parameter's count, and columns from the
         ' column position for the fourth parameter's count.
         fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_rowpos, _
-                                              ll_rowpos + ll_rawoffs - 1, _
+                                              ll_rowpos + ll_rowoffs - 1, _
                                               ll_colpos, ll_colpos + ll_coloffs - 1)
         If Not fc Then
             Exit Function
@@ -1376,15 +1374,15 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rawoffs As Integer
+        Dim ll_rowoffs As Integer
         Dim ll_coloffs As Integer
 
         ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rawoffs = Val(getArgString(vpstr_params(1)))
+        ll_rowoffs = Val(getArgString(vpstr_params(1)))
         ll_colpos = Val(getArgString(vpstr_params(2)))
         ll_coloffs = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdFormatSpecialCol(lvcls_repinf, ll_rowpos + ll_rawoffs, ll_rowpos + ll_rawoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
+        fc = lvcls_rep.putCmdFormatSpecialCol(lvcls_repinf, ll_rowpos + ll_rowoffs, ll_rowpos + ll_rowoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
         If Not fc Then
             Exit Function
         End If
@@ -1398,16 +1396,16 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rawoffs As Integer
+        Dim ll_rowoffs As Integer
         Dim ll_coloffs As Integer
 
 
         ll_rowpos = Val(getArgString(vpstr_params(0)))
         ll_colpos = Val(getArgString(vpstr_params(1)))
-        ll_rawoffs = Val(getArgString(vpstr_params(2)))
+        ll_rowoffs = Val(getArgString(vpstr_params(2)))
         ll_coloffs = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdMergeCells(lvcls_repinf, ll_rowpos, ll_colpos, ll_rawoffs, ll_coloffs)
+        fc = lvcls_rep.putCmdMergeCells(lvcls_repinf, ll_rowpos, ll_colpos, ll_rowoffs, ll_coloffs)
         If Not fc Then
             Exit Function
         End If
@@ -1666,7 +1664,7 @@ Friend Class z0repTool
             If Not lloopKeyBreakProcs(lvcls_loop) Then
                 Exit Function
             End If
-            '---conttent procs
+            '---content procs
             If Not ldoActionProc(lvstr_action) Then
                 Exit Function
             End If
