@@ -33,8 +33,8 @@ Public Class z0string
         Return returnString
     End Function
     Public Function addParam(ByVal vPstrParam As String, Optional ByRef vPstrParamAdd As String = "") As String
-        ' Chr(8) ends each appended parameter. addParam("a","b") returns "ab" & Chr(8).
-        addParam = vPstrParam & vPstrParamAdd & Chr(8)
+        ' vbBack ends each appended parameter. addParam("a","b") returns "ab" & vbBack.
+        addParam = vPstrParam & vPstrParamAdd & vbBack
     End Function
     Public Function toknitem(ByVal p_sep As String, ByVal p_bas As String, ByVal p_no As Integer) As String
         Dim target As String
@@ -288,11 +288,8 @@ Public Class z0string
     End Function
     '複数行のデータを指定文字幅で改行を入れる（vplng_colsize=桁数）
     Public Sub getMultiline(ByVal vpstr_value As String, ByVal vplng_colsize As Integer, ByRef rplng_rowcount As Integer, ByRef rpstr_lines() As String)
-        ' The names are swapped: CRLF is collapsed to a single Chr(13), which is the break
-        ' marker. A lone Chr(13) also breaks a line, while a lone Chr(10) is kept as an
-        ' ordinary character.
-        Const CR As String = vbCrLf
-        Const LF As String = Chr(13)
+        ' CRLF is collapsed to a single CR, which is the break marker. A lone CR also breaks a
+        ' line, while a lone LF is kept as an ordinary character.
         Dim strText As String
         Dim strLine As String
         Dim strChar As String
@@ -303,11 +300,11 @@ Public Class z0string
         strLine = String.Empty
         rplng_rowcount = 0
         rpstr_lines = Nothing
-        strText = replace_Renamed(vpstr_value, CR, LF)
+        strText = replace_Renamed(vpstr_value, vbCrLf, vbCr)
         lngLen = Len(strText)
         For lngIndex = 0 To lngLen - 1
             strChar = Mid(strText, 1 + lngIndex, 1)
-            If strChar = LF Then
+            If strChar = vbCr Then
                 ReDim Preserve rpstr_lines(rplng_rowcount)
                 rpstr_lines(rplng_rowcount) = strLine
                 rplng_rowcount = rplng_rowcount + 1
