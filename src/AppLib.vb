@@ -154,7 +154,6 @@ L1:
         On Error GoTo L1
 
         Dim cmd = New NpgsqlCommand
-        Dim ir = 0
 
         cmd.Connection = vpobj_db.clsConn
         cmd.Transaction = vpobj_db.clsTran
@@ -163,7 +162,7 @@ L1:
         If 0 <= LVL_timeout Then cmd.CommandTimeout = LVL_timeout
         ' The affected-row count is discarded. Callers only learn whether the statement
         ' succeeded.
-        ir = cmd.ExecuteNonQuery
+        cmd.ExecuteNonQuery()
         cmd.Dispose()
         cmd = Nothing
 
@@ -419,8 +418,7 @@ Public Class z0property
             ' comes back cut short.
             Dim buffer As New StringBuilder(BUFF_LEN)
 
-            Dim result As UInt32 =
-                GetPrivateProfileString(sectionId, keyword,
+            Call GetPrivateProfileString(sectionId, keyword,
                                         DEFAULT_VALUE, buffer,
                                         Convert.ToUInt32(buffer.Capacity),
                                         fileName)
@@ -447,11 +445,11 @@ Public Class z0property
     Private Function lgetIniNamePath(ByRef vpstr_ini_filename As String) As Boolean
         Dim blnRtn As Boolean
         Dim lc_ini_namepath As String
-        Dim strIniFilePath As String
         Dim strDirPath As String
+        Dim strIniFileName As String
         Dim strFilePath As String
-        strIniFilePath = String.Empty
         strDirPath = String.Empty
+        strIniFileName = String.Empty
 
         ' A name with a drive letter ("C:...") or a UNC prefix ("\\") is used as it is, and
         ' app.ini is not read at all.
@@ -470,18 +468,17 @@ Public Class z0property
                 End If
             End If
 
-            ' strIniFilePath receives the "path" key and strDirPath the "filename" key.
             If lgetProfileString(strFilePath,
                                   LC_INI_SECTION,
                                   LC_INI_KEY_PATH,
-                                  strIniFilePath) = False Then
+                                  strDirPath) = False Then
                 GoTo L0
             End If
 
             If lgetProfileString(strFilePath,
                                   LC_INI_SECTION,
                                   LC_INI_KEY_FILE,
-                                  strDirPath) = False Then
+                                  strIniFileName) = False Then
                 GoTo L0
             End If
 
@@ -489,9 +486,9 @@ Public Class z0property
             ' For example path=C:\rep\ and filename=r.ini give C:\rep\r.ini, and a caller name
             ' x.ini gives C:\rep\x.ini.
             If lvstr_ini_filename = "" Then
-                lc_ini_namepath = strIniFilePath & strDirPath
+                lc_ini_namepath = strDirPath & strIniFileName
             Else
-                lc_ini_namepath = strIniFilePath & lvstr_ini_filename
+                lc_ini_namepath = strDirPath & lvstr_ini_filename
             End If
         End If
 
@@ -566,8 +563,7 @@ L0:
 
         ' The file is read directly as Shift-JIS here, while getString goes through the Win32
         ' profile API.
-        Dim strEncoding As String = "shift-jis"
-        sRead = New StreamReader(lc_ini_namepath, Encoding.GetEncoding(strEncoding))
+        sRead = New StreamReader(lc_ini_namepath, Encoding.GetEncoding("shift-jis"))
 
         ' An empty section name collects every key line in the file. Header lines are then
         ' skipped and never stop the read.
