@@ -380,7 +380,7 @@ Class z0procUtils
         If Right(vpstr_value, 1) = ":" Then
             vpstr_value = Left(vpstr_value, Len(vpstr_value) - 1)
         End If
-        lvcls_str.split_Renamed(vpstr_value, vbBack, rpstr_params)
+        lvcls_str.split(vpstr_value, vbBack, rpstr_params)
     End Sub
 End Class
 Public Class z0property
@@ -690,13 +690,13 @@ Class z0repInfo
     Private MstrPrinterId As String                                 'プリンタID
     Private MstrOutputFormat As String                              '出力フォーマット（csv/xls/xlsx/pdf/txt）
 
-    Private Sub Class_Initialize_Renamed()
+    Private Sub Class_Initialize()
     End Sub
     Public Sub New()
         MudtApp = New z0xlsInfo
-        Class_Initialize_Renamed()
+        Class_Initialize()
     End Sub
-    Private Sub Class_Terminate_Renamed()
+    Private Sub Class_Terminate()
         MstrFilenameDst = Nothing
         MstrFilenameDat = Nothing
         MstrFilenameCmd = Nothing
@@ -709,7 +709,7 @@ Class z0repInfo
     ''' owner must close it.
     ''' </summary>
     Protected Overrides Sub Finalize()
-        Class_Terminate_Renamed()
+        Class_Terminate()
         MyBase.Finalize()
     End Sub
     Public Property strPID() As String

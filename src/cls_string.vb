@@ -99,7 +99,7 @@ Public Class z0string
     ''' <summary>
     ''' vPstrWords is ByRef, so the caller's variable is changed as well as returned.
     ''' </summary>
-    Public Function replace_Renamed(ByRef vPstrWords As String, ByRef vPstrtext1 As String, ByRef vPstrtext2 As String) As String
+    Public Function replace(ByRef vPstrWords As String, ByRef vPstrtext1 As String, ByRef vPstrtext2 As String) As String
         Dim iPos As Integer
         Dim iPosMae As Object = 1
         Do While InStr(iPosMae, vPstrWords, vPstrtext1) <> 0
@@ -110,7 +110,7 @@ Public Class z0string
             vPstrWords = Left(vPstrWords, iPos - 1) & vPstrtext2 & Mid(vPstrWords, iPos + Len(vPstrtext1))
             iPosMae = iPos + Len(vPstrtext2)
         Loop
-        replace_Renamed = vPstrWords
+        replace = vPstrWords
     End Function
     Public Sub addCsv(ByRef vPstrCSV As String, ByVal vPstrCSV_Add As String)
         ' A comma is always prepended, so starting from "" and adding "a" gives ",a".
@@ -127,14 +127,14 @@ Public Class z0string
 
         ' Quotes must be escaped first, because later replacements insert quotes that must
         ' stay unescaped. For example, a"b becomes ="a"&CHAR(34)&"b".
-        wk = replace_Renamed(wk, """", """&CHAR(34)&""")  'ダブルクォーテーション
-        wk = replace_Renamed(wk, "J", """&CHAR(74)&""") '   Ｊいそんけいごマークに対応
-        wk = replace_Renamed(wk, ChrW(&H201C), """&""" & ChrW(&H201C) & """&""") 'Ｊいそんけいごマークに対応
-        wk = replace_Renamed(wk, ChrW(&H201D), ChrW(&H201D) & ChrW(&H201D)) '   Ｊきごういそんけいごマークに対応
+        wk = replace(wk, """", """&CHAR(34)&""")  'ダブルクォーテーション
+        wk = replace(wk, "J", """&CHAR(74)&""") '   Ｊいそんけいごマークに対応
+        wk = replace(wk, ChrW(&H201C), """&""" & ChrW(&H201C) & """&""") 'Ｊいそんけいごマークに対応
+        wk = replace(wk, ChrW(&H201D), ChrW(&H201D) & ChrW(&H201D)) '   Ｊきごういそんけいごマークに対応
         ' Commas become CHAR(44) so the CSV separator cannot split the cell. Only CRLF becomes
         ' CHAR(10); a lone CR or LF is left unchanged.
-        wk = replace_Renamed(wk, ",", """&CHAR(44)&""")     'カンマ
-        wk = replace_Renamed(wk, vbCrLf, """&CHAR(10)&""")  '改行はCHAR(10)関数を使います。
+        wk = replace(wk, ",", """&CHAR(44)&""")     'カンマ
+        wk = replace(wk, vbCrLf, """&CHAR(10)&""")  '改行はCHAR(10)関数を使います。
 
         ' Wrapping the value in ="..." makes the spreadsheet keep the cell as text.
         getCsvString = "=""" & wk & """"
@@ -203,7 +203,7 @@ Public Class z0string
         midValue = midByte(psChar, piStt, piLen, "shift-jis")
     End Function
     '文字列を分割する
-    Public Sub split_Renamed(ByVal vpstr_value As String, ByVal vpstr_sep As String, ByRef rpstr_items() As String)
+    Public Sub split(ByVal vpstr_value As String, ByVal vpstr_sep As String, ByRef rpstr_items() As String)
         Dim lngPos As Integer
         Dim intIndex As Short
 
@@ -300,7 +300,7 @@ Public Class z0string
         strLine = String.Empty
         rplng_rowcount = 0
         rpstr_lines = Nothing
-        strText = replace_Renamed(vpstr_value, vbCrLf, vbCr)
+        strText = replace(vpstr_value, vbCrLf, vbCr)
         lngLen = Len(strText)
         For lngIndex = 0 To lngLen - 1
             strChar = Mid(strText, 1 + lngIndex, 1)

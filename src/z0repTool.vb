@@ -417,11 +417,11 @@ Friend Class z0repTool
         If Right(ls_prparams, 1) = vbBack Then
             ls_prparams = Left(ls_prparams, Len(ls_prparams) - 1)
         End If
-        lvcls_str.split_Renamed(ls_prparams, vbBack, lvstr_names)
+        lvcls_str.split(ls_prparams, vbBack, lvstr_names)
         If Right(ls_tmp, 1) = vbBack Then
             ls_tmp = Left(ls_tmp, Len(ls_tmp) - 1)
         End If
-        lvcls_str.split_Renamed(ls_tmp, vbBack, lvstr_values)
+        lvcls_str.split(ls_tmp, vbBack, lvstr_values)
         lvint_pc = lvcls_str.getArraySize(lvstr_names, 1)
         If lvint_pc > 0 Then
             ReDim lvobj_params(0 To lvint_pc - 1)
@@ -442,7 +442,7 @@ Friend Class z0repTool
         If Right(ls_prparams, 1) = vbBack Then
             ls_prparams = Left(ls_prparams, Len(ls_prparams) - 1)
         End If
-        lvcls_str.split_Renamed(ls_prparams, vbBack, lvstr_outnames)
+        lvcls_str.split(ls_prparams, vbBack, lvstr_outnames)
         lvint_opc = lvcls_str.getArraySize(lvstr_outnames, 1)
         If lvint_opc > 0 Then
             ReDim lvobj_outparams(0 To lvint_opc - 1)
@@ -1800,7 +1800,7 @@ Friend Class z0repTool
                 ' command "putcell" and parameters "1", "2", "$v". A line without parentheses
                 ' gives a command with no parameters.
                 If lp_j1 > 0 And i > 0 Then
-                    lvcls_str.split_Renamed(Mid(ls_cmd, lp_j1 + 1, i - lp_j1 - 1), ",", la_params)
+                    lvcls_str.split(Mid(ls_cmd, lp_j1 + 1, i - lp_j1 - 1), ",", la_params)
                     rpcls_defines(j).lngParamCount = UBound(la_params, 1) + 1
                     rpcls_defines(j).strParams = la_params
                     rpcls_defines(j).strCommand = Left(ls_cmd, lp_j1 - 1)

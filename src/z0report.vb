@@ -1267,7 +1267,7 @@ ErrorHandler:
             End If
             ' Fields are split on the backspace character, so values may contain commas, tabs and
             ' spaces. A value that itself contains a backspace would shift every later field.
-            Call Me.MclsStr.split_Renamed(strLine, MC_CMDDELIMITER, strItems)
+            Call Me.MclsStr.split(strLine, MC_CMDDELIMITER, strItems)
             z0logger.debug(rPudtRpt.strPID & ",lcommandLoop:" & String.Join(",", strItems))
             ' One failing command stops the rest of this file and makes the whole run return
             ' False.
@@ -1483,7 +1483,7 @@ ErrorHandler:
         End If
 
         ' 分解
-        Call Me.MclsStr.split_Renamed(strWork, ",", strItems)
+        Call Me.MclsStr.split(strWork, ",", strItems)
         rPlngStartRow = Val(strItems(0))
         rPlngStartCol = Val(strItems(1))
         rPlngEndRow = Val(strItems(2))
