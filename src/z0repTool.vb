@@ -947,8 +947,8 @@ Friend Class z0repTool
 
         Dim ls_key As String
         Dim ls_value As String
+        Dim ll_width As Integer
         Dim ll_line As Integer
-        Dim ll_htate As Integer
         Dim ll_count As Integer
         Dim la_value() As String = Nothing
         Dim ls_result As String = String.Empty
@@ -956,13 +956,13 @@ Friend Class z0repTool
         ls_key = String.Empty
         lgetValKey(ls_key, vpstr_params(0))
         ls_value = getArgString(vpstr_params(1))
-        ll_line = Val(getArgString(vpstr_params(2)))
-        ll_htate = Val(getArgString(vpstr_params(3)))
-        lvcls_str.getMultiline(ls_value, ll_line, ll_count, la_value)
+        ll_width = Val(getArgString(vpstr_params(2)))
+        ll_line = Val(getArgString(vpstr_params(3)))
+        lvcls_str.getMultiline(ls_value, ll_width, ll_count, la_value)
 
         ' The line index is zero-based. An index at or past the line count stores "".
-        If ll_htate < ll_count Then
-            ls_result = la_value(ll_htate)
+        If ll_line < ll_count Then
+            ls_result = la_value(ll_line)
         End If
         setValString(ls_key, ls_result)
         leditMultiline = True
@@ -1324,17 +1324,17 @@ Friend Class z0repTool
     Private Function leditFormatspecialrow(ByVal vplng_paramcount As Integer, ByRef vpstr_params() As String) As Boolean
 
         Dim fc As Boolean
-        Dim ll_rowpos As Integer
-        Dim ll_colpos As Integer
-        Dim ll_rowoffs As Integer
-        Dim ll_coloffs As Integer
+        Dim ll_pos As Integer
+        Dim ll_srcpos As Integer
+        Dim ll_offs As Integer
+        Dim ll_count As Integer
 
-        ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rowoffs = Val(getArgString(vpstr_params(1)))
-        ll_colpos = Val(getArgString(vpstr_params(2)))
-        ll_coloffs = Val(getArgString(vpstr_params(3)))
+        ll_pos = Val(getArgString(vpstr_params(0)))
+        ll_offs = Val(getArgString(vpstr_params(1)))
+        ll_srcpos = Val(getArgString(vpstr_params(2)))
+        ll_count = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_rowpos + ll_rowoffs, ll_rowpos + ll_rowoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
+        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_pos + ll_offs, ll_pos + ll_offs + ll_count - 1, ll_srcpos, ll_srcpos + ll_count - 1)
         If Not fc Then
             Exit Function
         End If
@@ -1346,21 +1346,21 @@ Friend Class z0repTool
     Private Function leditFormatspecialrowrange(ByVal vplng_paramcount As Integer, ByRef vpstr_params() As String) As Boolean
 
         Dim fc As Boolean
-        Dim ll_rowpos As Integer
-        Dim ll_colpos As Integer
-        Dim ll_rowoffs As Integer
-        Dim ll_coloffs As Integer
+        Dim ll_row As Integer
+        Dim ll_srcrow As Integer
+        Dim ll_rows As Integer
+        Dim ll_srcrows As Integer
 
-        ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rowoffs = Val(getArgString(vpstr_params(1)))
-        ll_colpos = Val(getArgString(vpstr_params(2)))
-        ll_coloffs = Val(getArgString(vpstr_params(3)))
+        ll_row = Val(getArgString(vpstr_params(0)))
+        ll_rows = Val(getArgString(vpstr_params(1)))
+        ll_srcrow = Val(getArgString(vpstr_params(2)))
+        ll_srcrows = Val(getArgString(vpstr_params(3)))
 
-        ' Rows run from the row position for the second parameter's count, and columns from the
-        ' column position for the fourth parameter's count.
-        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_rowpos, _
-                                              ll_rowpos + ll_rowoffs - 1, _
-                                              ll_colpos, ll_colpos + ll_coloffs - 1)
+        ' Destination rows run from the first parameter for the second parameter's count, and
+        ' source rows from the third parameter for the fourth parameter's count.
+        fc = lvcls_rep.putCmdFormatSpecialRow(lvcls_repinf, ll_row, _
+                                              ll_row + ll_rows - 1, _
+                                              ll_srcrow, ll_srcrow + ll_srcrows - 1)
         If Not fc Then
             Exit Function
         End If
@@ -1372,17 +1372,17 @@ Friend Class z0repTool
     Private Function leditFormatspecialcol(ByVal vplng_paramcount As Integer, ByRef vpstr_params() As String) As Boolean
 
         Dim fc As Boolean
-        Dim ll_rowpos As Integer
-        Dim ll_colpos As Integer
-        Dim ll_rowoffs As Integer
-        Dim ll_coloffs As Integer
+        Dim ll_pos As Integer
+        Dim ll_srcpos As Integer
+        Dim ll_offs As Integer
+        Dim ll_count As Integer
 
-        ll_rowpos = Val(getArgString(vpstr_params(0)))
-        ll_rowoffs = Val(getArgString(vpstr_params(1)))
-        ll_colpos = Val(getArgString(vpstr_params(2)))
-        ll_coloffs = Val(getArgString(vpstr_params(3)))
+        ll_pos = Val(getArgString(vpstr_params(0)))
+        ll_offs = Val(getArgString(vpstr_params(1)))
+        ll_srcpos = Val(getArgString(vpstr_params(2)))
+        ll_count = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdFormatSpecialCol(lvcls_repinf, ll_rowpos + ll_rowoffs, ll_rowpos + ll_rowoffs + ll_coloffs - 1, ll_colpos, ll_colpos + ll_coloffs - 1)
+        fc = lvcls_rep.putCmdFormatSpecialCol(lvcls_repinf, ll_pos + ll_offs, ll_pos + ll_offs + ll_count - 1, ll_srcpos, ll_srcpos + ll_count - 1)
         If Not fc Then
             Exit Function
         End If
@@ -1396,16 +1396,16 @@ Friend Class z0repTool
         Dim fc As Boolean
         Dim ll_rowpos As Integer
         Dim ll_colpos As Integer
-        Dim ll_rowoffs As Integer
-        Dim ll_coloffs As Integer
+        Dim ll_rows As Integer
+        Dim ll_cols As Integer
 
 
         ll_rowpos = Val(getArgString(vpstr_params(0)))
         ll_colpos = Val(getArgString(vpstr_params(1)))
-        ll_rowoffs = Val(getArgString(vpstr_params(2)))
-        ll_coloffs = Val(getArgString(vpstr_params(3)))
+        ll_rows = Val(getArgString(vpstr_params(2)))
+        ll_cols = Val(getArgString(vpstr_params(3)))
 
-        fc = lvcls_rep.putCmdMergeCells(lvcls_repinf, ll_rowpos, ll_colpos, ll_rowoffs, ll_coloffs)
+        fc = lvcls_rep.putCmdMergeCells(lvcls_repinf, ll_rowpos, ll_colpos, ll_rows, ll_cols)
         If Not fc Then
             Exit Function
         End If

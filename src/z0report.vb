@@ -915,8 +915,8 @@ ErrorHandler:
         ' 　　　: rPstrParam：装飾(書式コピー範囲)
         ' 備考  : 
         ' --------------------------------------------------
-        Dim lngSrcEndRow As Integer
-        Dim lngSrcStartRow As Integer
+        Dim lngDstEndRow As Integer
+        Dim lngDstStartRow As Integer
         Dim lngHedRowCount As Integer
         Dim lngMeiRowSize As Integer
         Dim lngHedSrcStartRow As Integer
@@ -940,21 +940,20 @@ ErrorHandler:
         lngPgbRowSize = Me.MclsApp.sGetLineCount(rPudtRpt.udtApp, rPudtRpt.objDst, rPudtRpt.strPageDst)
 
         ' 総ページ数の計算
-        Dim blnForwardCopy As Boolean = True
         ' Page count is the number of detail blocks needed, rounded up: Int((rows - header + size
         ' - 1) / size). With 10 rows on the sheet, a 3-row header and a 2-row detail block,
         ' Int((10 - 3 + 1) / 2) = 4. A detail block of size 0 makes the result overflow the
         ' Integer, and the command returns False.
         lngPageCount = Int((lngPgbRowSize - lngHedRowCount + (lngMeiRowSize - 1)) / lngMeiRowSize)
 
-        ' 格言先頭行の計算
-        lngSrcStartRow = lngHedRowCount + 1
+        ' 明細先頭行の計算
+        lngDstStartRow = lngHedRowCount + 1
         ' Formats go to the rows directly after the header, whatever the header's source rows
         ' were. In the example above that is rows 4 to 11, four blocks of 2 rows.
-        lngSrcEndRow = lngHedRowCount + lngPageCount * lngMeiRowSize
+        lngDstEndRow = lngHedRowCount + lngPageCount * lngMeiRowSize
 
         ' 書式のコピー
-        If Not Me.MclsApp.sCopyFormatRow(rPudtRpt.udtApp, rPudtRpt.objDst, rPudtRpt.strPageDst, lngSrcStartRow, lngSrcEndRow, rPudtRpt.objSrc, rPudtRpt.strPageSrc, lngMeiSrcStartRow, lngMeiSrcEndRow) Then
+        If Not Me.MclsApp.sCopyFormatRow(rPudtRpt.udtApp, rPudtRpt.objDst, rPudtRpt.strPageDst, lngDstStartRow, lngDstEndRow, rPudtRpt.objSrc, rPudtRpt.strPageSrc, lngMeiSrcStartRow, lngMeiSrcEndRow) Then
             Exit Function
         End If
 
