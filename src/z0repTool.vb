@@ -395,10 +395,9 @@ Friend Class z0repTool
         Dim lvint_pc As Integer
         Dim i As Integer
         Dim fc As Boolean
-        Dim ls_string As String
         Dim ls_prname As String
         Dim ls_prparams As String
-        Dim ls_tmp As String
+        Dim ls_prvalues As String
         Dim lvstr_names() As String = Nothing
         Dim lvstr_values() As String = Nothing
         Dim lvstr_invalues() As Object = Nothing
@@ -411,17 +410,17 @@ Friend Class z0repTool
         ls_prname = getArgString(vpstr_params(0))
         '---get prparams
         ls_prparams = getArgString(vpstr_params(1))
-        ls_tmp = getArgString(vpstr_params(2))
+        ls_prvalues = getArgString(vpstr_params(2))
         ' Trailing vbBack separators are trimmed so the split does not yield an empty final name
         ' or value.
         If Right(ls_prparams, 1) = vbBack Then
             ls_prparams = Left(ls_prparams, Len(ls_prparams) - 1)
         End If
         lvcls_str.split(ls_prparams, vbBack, lvstr_names)
-        If Right(ls_tmp, 1) = vbBack Then
-            ls_tmp = Left(ls_tmp, Len(ls_tmp) - 1)
+        If Right(ls_prvalues, 1) = vbBack Then
+            ls_prvalues = Left(ls_prvalues, Len(ls_prvalues) - 1)
         End If
-        lvcls_str.split(ls_tmp, vbBack, lvstr_values)
+        lvcls_str.split(ls_prvalues, vbBack, lvstr_values)
         lvint_pc = lvcls_str.getArraySize(lvstr_names, 1)
         If lvint_pc > 0 Then
             ReDim lvobj_params(0 To lvint_pc - 1)

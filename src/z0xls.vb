@@ -724,7 +724,7 @@ ErrHand:
                                ByVal vPlngLineStyle As Integer,
                                ByVal vPlngWeight As Integer,
                                ByVal vPlngColorIndex As Integer) As Boolean
-        Dim wsNew As IXLWorksheet = Nothing
+        Dim wsPage As IXLWorksheet = Nothing
         Dim frmRng As IXLRange = Nothing
         Dim i As Integer
 
@@ -732,9 +732,9 @@ ErrHand:
         Dim borderStyle As XLBorderStyleValues = XLBorderStyleValues.Thin
         'Bad but, only support thin border
 
-        wsNew = rPobjFile.Worksheet(vPstrPage)
+        wsPage = rPobjFile.Worksheet(vPstrPage)
         For i = 1 To 6
-            frmRng = wsNew.Range(wsNew.Cell(vPlngStartRow, vPlngStartCol), wsNew.Cell(vPlngEndRow, vPlngEndCol))
+            frmRng = wsPage.Range(wsPage.Cell(vPlngStartRow, vPlngStartCol), wsPage.Cell(vPlngEndRow, vPlngEndCol))
             If Mid(vPstrLines, i, 1) = "1" Then
                 Select Case i
 
@@ -755,7 +755,7 @@ ErrHand:
             End If
             frmRng = Nothing
         Next i
-        wsNew = Nothing
+        wsPage = Nothing
         sSetBorder = True     'normal return
 ErrExit:
         Exit Function
